@@ -1255,7 +1255,7 @@ Public Class SelravioCrypto
                 Else
                     c = New X509Certificate(PFXPath, pass)
                 End If
-                retString = UCase(Replace(PlainHelper.Bytes2hex(c.GetSerialNumber, True), " ", ""))
+                retString = UCase(Replace(c.GetSerialNumberString, " ", ""))
             End If
             Err.Clear()
             Return retString

@@ -1,0 +1,45 @@
+Imports System.IO
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Makes the tests' certificates once a run with openssl and puts them, with their keys, into
+''' Mono's CurrentUser My store through certmgr, after removing those of an earlier run.
+''' </summary>
+Public Module TestCerts
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "SelravioTestCerts")
+    Public Signer As X509Certificate2
+    Public TSA As X509Certificate2
+    Private Made As Boolean
+
+    Public Sub Ensure()
+        If Made Then Return
+        Directory.CreateDirectory(Folder)
+        Dim st As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+        st.Open(OpenFlags.ReadWrite)
+        For Each c As X509Certificate2 In st.Certificates.Cast(Of X509Certificate2).ToArray()
+            If c.Subject.Contains("Selravio Test") Then st.Remove(c)
+        Next
+        st.Close()
+        Signer = Make("signer", "req -x509 -newkey rsa:2048 -nodes -days 365 -subj ""/CN=Selravio Test Signer"" -keyout signer.key -out signer.pem")
+        Run("openssl", "req -new -newkey rsa:2048 -nodes -subj ""/CN=Selravio Test TSA"" -keyout tsa.key -out tsa.csr")
+        TSA = Make("tsa", "x509 -req -in tsa.csr -signkey tsa.key -days 365 -out tsa.pem")
+        Made = True
+    End Sub
+
+    Private Function Make(ByVal Name As String, ByVal OpensslArgs As String) As X509Certificate2
+        Run("openssl", OpensslArgs)
+        Run("openssl", "pkcs12 -export -in " & Name & ".pem -inkey " & Name & ".key -out " & Name & ".pfx -passout pass:pw -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
+        Run("openssl", "x509 -in " & Name & ".pem -outform DER -out " & Name & ".cer")
+        Run("certmgr", "-importKey -c -p pw My " & Name & ".pfx")
+        Run("certmgr", "-add -c My " & Name & ".cer")
+        Return New X509Certificate2(Path.Combine(Folder, Name & ".cer"))
+    End Function
+
+    Public Sub Run(ByVal Program As String, ByVal Args As String)
+        Dim p As Process = Process.Start(New ProcessStartInfo(Program, Args) With {.WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+        p.StandardOutput.ReadToEnd()
+        p.WaitForExit()
+        If p.ExitCode <> 0 Then Throw New Exception(Program & " " & Args & ": " & p.StandardError.ReadToEnd())
+    End Sub
+End Module
