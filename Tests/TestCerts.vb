@@ -27,13 +27,26 @@ Public Module TestCerts
         Made = True
     End Sub
 
+    ''' <summary>
+    ''' Mono's X509Store leaves the key off some certificates whose key certmgr did import; such a
+    ''' certificate is removed and made anew.
+    ''' </summary>
     Private Function Make(ByVal Name As String, ByVal OpensslArgs As String) As X509Certificate2
-        Run("openssl", OpensslArgs)
-        Run("openssl", "pkcs12 -export -in " & Name & ".pem -inkey " & Name & ".key -out " & Name & ".pfx -passout pass:pw -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
-        Run("openssl", "x509 -in " & Name & ".pem -outform DER -out " & Name & ".cer")
-        Run("certmgr", "-importKey -c -p pw My " & Name & ".pfx")
-        Run("certmgr", "-add -c My " & Name & ".cer")
-        Return New X509Certificate2(Path.Combine(Folder, Name & ".cer"))
+        For i As Integer = 1 To 20
+            Run("openssl", OpensslArgs)
+            Run("openssl", "pkcs12 -export -in " & Name & ".pem -inkey " & Name & ".key -out " & Name & ".pfx -passout pass:pw -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
+            Run("openssl", "x509 -in " & Name & ".pem -outform DER -out " & Name & ".cer")
+            Run("certmgr", "-importKey -c -p pw My " & Name & ".pfx")
+            Run("certmgr", "-add -c My " & Name & ".cer")
+            Dim made As New X509Certificate2(Path.Combine(Folder, Name & ".cer"))
+            Dim st As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+            st.Open(OpenFlags.ReadWrite)
+            Dim stored As X509Certificate2 = st.Certificates.Find(X509FindType.FindByThumbprint, made.Thumbprint, False)(0)
+            If stored.HasPrivateKey Then Return made
+            st.Remove(stored)
+            st.Close()
+        Next
+        Throw New Exception("Mono's store keeps no key for " & Name)
     End Function
 
     Public Sub Run(ByVal Program As String, ByVal Args As String)

@@ -100,9 +100,7 @@ Public Module Crypto
             MyStore.Open(OpenFlags.ReadOnly)
             For Each c As X509Certificate2 In MyStore.Certificates
                 If Convert.ToBase64String(CType(c.PublicKey.Key, RSA).ExportParameters(False).Modulus) = Modulus Then
-                    Dim SignCert As New X509Certificate2(c.RawData)
-                    SignCert.PrivateKey = Key
-                    Dim Signer As New CmsSigner(SignCert)
+                    Dim Signer As New CmsSigner(c.CopyWithPrivateKey(Key))
                     If HashType >= 1 And HashType <= 5 Then Signer.DigestAlgorithm = New Oid(Oids(HashType))
                     Dim Cms As New SignedCms(New ContentInfo(Data), Detached)
                     Cms.ComputeSignature(Signer, True)
