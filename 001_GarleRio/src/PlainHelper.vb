@@ -101,4 +101,108 @@ Public Module PlainHelper
         EventLog.WriteEntry(Source, Text, EType, EventID)
         Err.Clear()
     End Sub
+
+    ''' <summary>
+    ''' The folders that BelneVo installs its resources into: 0 the folder of this assembly, 1 the
+    ''' runtime folder that clsRegisterDll records as RegASMPath, 2 and 3 their 32-bit counterparts
+    ''' (Program Files (x86), Framework instead of Framework64). "" where a folder doesn't apply.
+    ''' </summary>
+    Public Function AssemblyPath(ByVal Index As Integer, Optional ByVal AddBackslash As Boolean = False) As String
+        On Error Resume Next
+        Dim ret As String = ""
+        Dim Own As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)
+        Dim RegASM As String = RegistryValueHKLM_and_HKCU("Software\Selravio", "RegASMPath", False)
+        Select Case Index
+            Case 0
+                ret = Own
+            Case 1
+                ret = RegASM
+            Case 2
+                ret = Replace(Own, "\Program Files\", "\Program Files (x86)\", , , CompareMethod.Text)
+                If ret = Own Then ret = ""
+            Case 3
+                ret = Replace(RegASM, "\Framework64\", "\Framework\", , , CompareMethod.Text)
+                If ret = RegASM Then ret = ""
+        End Select
+        If AddBackslash And ret <> "" And Right(ret, 1) <> "\" Then ret = ret & "\"
+        Return ret
+    End Function
+
+    ''' <summary>
+    ''' The install folder (InstallPath under HKLM or HKCU\Software\Selravio, else the folder of
+    ''' this assembly), ending in a backslash.
+    ''' </summary>
+    Public Function GetInstallPath() As String
+        On Error Resume Next
+        Dim ret As String = RegistryValueHKLM_and_HKCU("Software\Selravio", "InstallPath", False)
+        If ret = "" Then ret = AssemblyPath(0, False)
+        If Right(ret, 1) <> "\" Then ret = ret & "\"
+        Return ret
+    End Function
+
+    ''' <summary>
+    ''' The temp folder of the user.
+    ''' </summary>
+    Public ReadOnly Property TempFolder As String
+        Get
+            Return Path.GetTempPath()
+        End Get
+    End Property
+
+    Public Function GenerateMD5_HEX(ByVal Text As String) As String
+        On Error Resume Next
+        Return Bytes2hex(MD5.Create().ComputeHash(Encoding.UTF8.GetBytes(Text)), False)
+    End Function
+
+    ''' <summary>
+    ''' The date and time to the second as yyyyMMddHHmmss.
+    ''' </summary>
+    Public Function Get_Date_SecondsSTR(ByVal Value As Date) As String
+        Return Format(Value, "yyyyMMddHHmmss")
+    End Function
+
+    ''' <summary>
+    ''' The minutes since midnight.
+    ''' </summary>
+    Public Function Get_Minutes(ByVal Value As Date) As String
+        Return CStr(Value.Hour * 60 + Value.Minute)
+    End Function
+
+    ''' <summary>
+    ''' Reads the value named by a path such as "HKLM\Software\Selravio\SMTP\Name" (the hive, the
+    ''' key, the value's name) from the 64-bit or the 32-bit view; "" when it is missing.
+    ''' </summary>
+    Public Function get_RegistryRW_STR(ByVal ValuePath As String, Optional ByVal Use64Bit As Boolean = True, Optional ByVal CreateKey As Boolean = False) As String
+        On Error Resume Next
+        Dim ret As String = ""
+        ret = CStr(RegistryKeyOf(ValuePath, Use64Bit, CreateKey).GetValue(Mid(ValuePath, InStrRev(ValuePath, "\") + 1), ""))
+        Err.Clear()
+        Return ret
+    End Function
+
+    ''' <summary>
+    ''' Writes the value named by the path; with CreateKey a missing key is made first.
+    ''' </summary>
+    Public Sub set_RegistryRW_STR(ByVal ValuePath As String, ByVal Use64Bit As Boolean, ByVal CreateKey As Boolean, ByVal Value As String)
+        On Error Resume Next
+        RegistryKeyOf(ValuePath, Use64Bit, CreateKey, True).SetValue(Mid(ValuePath, InStrRev(ValuePath, "\") + 1), Value)
+        Err.Clear()
+    End Sub
+
+    Private Function RegistryKeyOf(ByVal ValuePath As String, ByVal Use64Bit As Boolean, ByVal CreateKey As Boolean, Optional ByVal Writable As Boolean = False) As RegistryKey
+        Dim Parts() As String = Split(ValuePath, "\")
+        Dim Hive As RegistryHive = RegistryHive.LocalMachine
+        Select Case UCase(Parts(0))
+            Case "HKCU", "HKEY_CURRENT_USER"
+                Hive = RegistryHive.CurrentUser
+            Case "HKCR", "HKEY_CLASSES_ROOT"
+                Hive = RegistryHive.ClassesRoot
+            Case "HKU", "HKEY_USERS"
+                Hive = RegistryHive.Users
+        End Select
+        Dim Key As String = Join(Parts.Skip(1).Take(Parts.Length - 2).ToArray, "\")
+        Dim BaseKey As RegistryKey = RegistryKey.OpenBaseKey(Hive, If(Use64Bit, RegistryView.Registry64, RegistryView.Registry32))
+        If CreateKey Then Return BaseKey.CreateSubKey(Key)
+        Return BaseKey.OpenSubKey(Key, Writable)
+    End Function
 End Module

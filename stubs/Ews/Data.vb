@@ -288,12 +288,18 @@ Namespace Data
 
     Public Class MimeContent
         Public ReadOnly CharacterSet As String
-        Public ReadOnly Content As Byte()
+        Private ReadOnly _Content As Byte()
 
         Public Sub New(ByVal CharacterSet As String, ByVal Content() As Byte)
             Me.CharacterSet = CharacterSet
-            Me.Content = Content
+            _Content = Content
         End Sub
+
+        Public ReadOnly Property Content As Byte()
+            Get
+                Return _Content
+            End Get
+        End Property
     End Class
 
     Public Class MessageBody
