@@ -7,6 +7,7 @@ Imports Microsoft.Win32
 ''' each test lays out anew.
 ''' </summary>
 Public Class BelneVoTests
+    Implements IDisposable
     Private Const Server As String = "mail.selravio.test"
     Private ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "SelravioStore", Guid.NewGuid.ToString("N"))
     Private o As Object
@@ -23,6 +24,11 @@ Public Class BelneVoTests
         Environment.SetEnvironmentVariable("AD_DIRECTORY_FILE", Path.Combine(Root, "directory.txt"))
         Registry.LocalMachine.CreateSubKey("Software\Selravio").SetValue("RegASMPath", Path.Combine(Root, "runtime"))
         o = CreateObject("BelneVo.BelneVo")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Registry.LocalMachine.CreateSubKey("Software\Selravio").SetValue("RegASMPath", Path.Combine(Root, "runtime"))
+        Directory.Delete(Root, True)
     End Sub
 
     Private Function Mails(ByVal Box As String, ByVal Folder As String) As String()
