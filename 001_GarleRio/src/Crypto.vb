@@ -14,19 +14,29 @@ Public Module Crypto
         SerialNumber = LCase(Replace(Trim(SerialNumber), " ", ""))
         FingerPrint = LCase(Replace(Trim(FingerPrint), " ", ""))
         If SerialNumber = "" And FingerPrint = "" Then Return Nothing
-        For Each SLoc As StoreLocation In {StoreLocation.CurrentUser, StoreLocation.LocalMachine}
-            Dim MyStore As New X509Store(StoreName.My, SLoc)
-            MyStore.Open(OpenFlags.ReadOnly)
-            For Each c As X509Certificate2 In MyStore.Certificates
-                If (SerialNumber <> "" And LCase(c.SerialNumber) = SerialNumber) Or (FingerPrint <> "" And LCase(c.Thumbprint) = FingerPrint) Then
-                    MyStore.Close()
-                    Return c
-                End If
-            Next
-            MyStore.Close()
+        For Each c As X509Certificate2 In MyCertificates()
+            If (SerialNumber <> "" And LCase(c.SerialNumber) = SerialNumber) Or (FingerPrint <> "" And LCase(c.Thumbprint) = FingerPrint) Then Return c
         Next
         Err.Clear()
         Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' The certificates of the My store of CurrentUser, then of LocalMachine, read as they are asked
+    ''' for.
+    ''' </summary>
+    Private Iterator Function MyCertificates() As IEnumerable(Of X509Certificate2)
+        For Each SLoc As StoreLocation In {StoreLocation.CurrentUser, StoreLocation.LocalMachine}
+            Dim MyStore As New X509Store(StoreName.My, SLoc)
+            MyStore.Open(OpenFlags.ReadOnly)
+            Try
+                For Each c As X509Certificate2 In MyStore.Certificates
+                    Yield c
+                Next
+            Finally
+                MyStore.Close()
+            End Try
+        Next
     End Function
 
     ''' <summary>
@@ -95,21 +105,15 @@ Public Module Crypto
         Dim Key As RSACryptoServiceProvider = OpenKey(New RSACryptoServiceProvider(Pars), PIN)
         If Err.Number <> 0 Then Return ret
         Dim Modulus As String = Convert.ToBase64String(Key.ExportParameters(False).Modulus)
-        For Each SLoc As StoreLocation In {StoreLocation.CurrentUser, StoreLocation.LocalMachine}
-            Dim MyStore As New X509Store(StoreName.My, SLoc)
-            MyStore.Open(OpenFlags.ReadOnly)
-            For Each c As X509Certificate2 In MyStore.Certificates
-                If Convert.ToBase64String(CType(c.PublicKey.Key, RSA).ExportParameters(False).Modulus) = Modulus Then
-                    Dim Signer As New CmsSigner(c.CopyWithPrivateKey(Key))
-                    If HashType >= 1 And HashType <= 5 Then Signer.DigestAlgorithm = New Oid(Oids(HashType))
-                    Dim Cms As New SignedCms(New ContentInfo(Data), Detached)
-                    Cms.ComputeSignature(Signer, True)
-                    ret = Cms.Encode()
-                    Exit For
-                End If
-            Next
-            MyStore.Close()
-            If ret.Length > 0 Then Exit For
+        For Each c As X509Certificate2 In MyCertificates()
+            If Convert.ToBase64String(CType(c.PublicKey.Key, RSA).ExportParameters(False).Modulus) = Modulus Then
+                Dim Signer As New CmsSigner(c.CopyWithPrivateKey(Key))
+                If HashType >= 1 And HashType <= 5 Then Signer.DigestAlgorithm = New Oid(Oids(HashType))
+                Dim Cms As New SignedCms(New ContentInfo(Data), Detached)
+                Cms.ComputeSignature(Signer, True)
+                ret = Cms.Encode()
+                If ret.Length > 0 Then Exit For
+            End If
         Next
         Err.Clear()
         Return ret
