@@ -76,9 +76,15 @@ Public Class Certificate
         Return Text.Encoding.GetEncoding(28591).GetString(_Cert.RawData)
     End Function
 
+    Private _PrivateKey As PrivateKey
+
+    ''' <summary>
+    ''' Made once a certificate, since the caller reads each of its details in turn.
+    ''' </summary>
     Public ReadOnly Property PrivateKey As PrivateKey
         Get
-            Return New PrivateKey(_Cert, _MachineKeyset)
+            If _PrivateKey Is Nothing Then _PrivateKey = New PrivateKey(_Cert, _MachineKeyset)
+            Return _PrivateKey
         End Get
     End Property
 End Class
