@@ -125,7 +125,8 @@ Public Class BelneVoTests
     Public Sub UploadItems2Folder_MakesTheFolder_UploadsTheFiles_AndMovesThemToDone()
         Dim local As String = Path.GetDirectoryName(NewFile("a.pdf", "%PDF-a"))
         NewFile("b.eml", "Subject: B" & vbCrLf & vbCrLf & "b")
-        o.UploadItems2Folder(Server, "alice", "SELRAVIO", "pw1", "alice@selravio.test", local.Replace("/", "\") & "\")
+        Assert.False(o.UploadItems2Folder(Server, "alice", "SELRAVIO", "wrong", "alice@selravio.test", local.Replace("/", "\") & "\"))
+        Assert.True(o.UploadItems2Folder(Server, "alice", "SELRAVIO", "pw1", "alice@selravio.test", local.Replace("/", "\") & "\"))
         Dim uploaded As String() = Mails("alice@selravio.test", "UploadFolder")
         Assert.Equal(2, uploaded.Length)
         Assert.Contains(uploaded, Function(m) m.Contains("filename=""a.pdf""") And m.Contains("From: alice@selravio.test"))
@@ -134,27 +135,33 @@ Public Class BelneVoTests
         Assert.Equal(2, Directory.GetFiles(Path.Combine(local, "done")).Length)
     End Sub
 
-    <Fact>
-    Public Sub DownloadFolderEmails_SavesTheMailsWithTheReceiver_AndDeletesThem()
-        Dim archive As String = Path.Combine(Root, Server, "alice@selravio.test", "Move2Archive")
-        Directory.CreateDirectory(Path.Combine(archive, "Projects"))
-        Assert.True(o.UploadFile2Inbox(NewFile("top.eml", "Subject: Top" & vbCrLf & vbCrLf & "top"), Server, "alice", "pw1", "SELRAVIO", False))
-        File.Move(Directory.GetFiles(Path.Combine(Root, Server, "alice@selravio.test", "Inbox"), "*.eml")(0), Path.Combine(archive, "top.eml"))
-        File.Move(Directory.GetFiles(Path.Combine(Root, Server, "alice@selravio.test", "Inbox"), "*.props")(0), Path.Combine(archive, "top.props"))
-        o.SendEMLMail("To: alice@selravio.test" & vbCrLf & "Subject: Sub" & vbCrLf & vbCrLf & "sub", Server, "bob", "SELRAVIO", "pw2")
-        For Each f As String In Directory.GetFiles(Path.Combine(Root, Server, "alice@selravio.test", "Inbox"))
-            File.Move(f, Path.Combine(archive, "Projects", Path.GetFileName(f)))
+    Private Sub Deliver(ByVal Folder As String, ParamArray Subjects() As String)
+        Dim inbox As String = Path.Combine(Root, Server, "alice@selravio.test", "Inbox")
+        For Each subject As String In Subjects
+            o.SendEMLMail("To: alice@selravio.test" & vbCrLf & "Subject: " & subject & vbCrLf & vbCrLf & subject, Server, "bob", "SELRAVIO", "pw2")
         Next
+        Directory.CreateDirectory(Folder)
+        For Each f As String In Directory.GetFiles(inbox)
+            File.Move(f, Path.Combine(Folder, Path.GetFileName(f)))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub DownloadFolderEmails_SavesTheMailsOfTheFolderAndItsSubfolders_AndDeletesThem()
+        Dim archive As String = Path.Combine(Root, Server, "alice@selravio.test", "Move2Archive")
+        Deliver(archive, "Top1", "Top2", "Top3")
+        Deliver(Path.Combine(archive, "Projects"), "Sub1", "Sub2")
         Dim dump As String = Directory.CreateDirectory(Path.Combine(Root, "dump")).FullName
         Dim ok As Boolean = o.DownloadFolderEmails(Server, "alice", "SELRAVIO", "pw1", "alice@selravio.test", "", "", dump, "Move2Archive", 10, 10485760, True)
         Assert.True(ok, o.DebugStr)
         Dim saved As String() = Directory.GetFiles(dump, "*.eml")
-        Assert.Equal(2, saved.Length)
+        Assert.Equal(5, saved.Length)
         Assert.All(saved, Sub(f) Assert.StartsWith("X-Receiver: alice@selravio.test" & vbCrLf, File.ReadAllText(f)))
-        Dim fromSub As String = saved.Single(Function(f) File.ReadAllText(f).Contains("Subject: Sub"))
-        Assert.Equal("Projects", File.ReadAllText(fromSub & ":subfolder.txt"))
+        Dim fromSub As String() = saved.Where(Function(f) File.ReadAllText(f).Contains("Subject: Sub")).ToArray()
+        Assert.Equal(2, fromSub.Length)
+        Assert.All(fromSub, Sub(f) Assert.Equal("Projects", File.ReadAllText(f & ":subfolder.txt")))
         Assert.Empty(Directory.GetFiles(archive, "*.eml", SearchOption.AllDirectories))
-        Assert.Equal(2, Directory.GetFiles(Path.Combine(Root, Server, "alice@selravio.test", "Deleted Items"), "*.eml").Length)
+        Assert.Equal(5, Directory.GetFiles(Path.Combine(Root, Server, "alice@selravio.test", "Deleted Items"), "*.eml").Length)
     End Sub
 
     <Fact>

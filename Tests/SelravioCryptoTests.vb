@@ -170,6 +170,7 @@ Public Class SelravioCryptoTests
         o.TSACert = GarleRio.Crypto.CertObj(Serial, "")
         Dim byCert As SignedCms = Verify(o.AuthenticodeTimeStamp("", request, 2), Nothing)
         Assert.Equal(Serial, byCert.SignerInfos(0).Certificate.SerialNumber)
+        Assert.Equal("2.16.840.1.101.3.4.2.1", byCert.SignerInfos(0).DigestAlgorithm.Value)
         Assert.Null(o.AuthenticodeTimeStamp("", Tlv(&H30, Tlv(&H4, payload)), 1))
     End Sub
 

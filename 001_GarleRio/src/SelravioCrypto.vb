@@ -1928,6 +1928,7 @@ Public Class SelravioCrypto
                                     Case Else
                                         currHash = New Oid("1.3.14.3.2.26")
                                 End Select
+                                MySigner.DigestAlgorithm = currHash
                                 Dim signTime As Pkcs9SigningTime = New Pkcs9SigningTime(DateTime.Now)
                                 If Not _DoNotIncludeSignedAttributes Then
                                     MySigner.SignedAttributes.Add(signTime)

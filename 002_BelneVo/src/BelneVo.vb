@@ -621,6 +621,7 @@ Imports System.Net
                                         Err.Clear()
 
                                         em1.Save(FolderId1)
+                                        If Err.Number = 0 Then UploadItems2Folder = True
                                         If DoNotSetAsRead = 1 Then
                                             em1.IsRead = False
                                         Else
@@ -922,6 +923,7 @@ Imports System.Net
                 For x = 0 To SubFolderCount
 
                     ReDim FileNames(-1)
+                    c = 0
 
 
                     If x > 0 Then
