@@ -22,18 +22,19 @@ Public Module TestCerts
         Next
         st.Close()
         Signer = Make("signer", "req -x509 -newkey rsa:2048 -nodes -days 365 -subj ""/CN=Selravio Test Signer"" -keyout signer.key -out signer.pem")
-        Run("openssl", "req -new -newkey rsa:2048 -nodes -subj ""/CN=Selravio Test TSA"" -keyout tsa.key -out tsa.csr")
-        TSA = Make("tsa", "x509 -req -in tsa.csr -signkey tsa.key -days 365 -out tsa.pem")
+        TSA = Make("tsa", "req -new -newkey rsa:2048 -nodes -subj ""/CN=Selravio Test TSA"" -keyout tsa.key -out tsa.csr", "x509 -req -in tsa.csr -signkey tsa.key -days 365 -out tsa.pem")
         Made = True
     End Sub
 
     ''' <summary>
-    ''' Mono's X509Store leaves the key off some certificates whose key certmgr did import; such a
-    ''' certificate is removed and made anew.
+    ''' Mono's X509Store leaves the key off the certificates of some keys that certmgr did import; such a
+    ''' certificate is removed and made anew, with a new key, by running the openssl commands again.
     ''' </summary>
-    Private Function Make(ByVal Name As String, ByVal OpensslArgs As String) As X509Certificate2
+    Private Function Make(ByVal Name As String, ByVal ParamArray OpensslArgs() As String) As X509Certificate2
         For i As Integer = 1 To 20
-            Run("openssl", OpensslArgs)
+            For Each Args As String In OpensslArgs
+                Run("openssl", Args)
+            Next
             Run("openssl", "pkcs12 -export -in " & Name & ".pem -inkey " & Name & ".key -out " & Name & ".pfx -passout pass:pw -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
             Run("openssl", "x509 -in " & Name & ".pem -outform DER -out " & Name & ".cer")
             Run("certmgr", "-importKey -c -p pw My " & Name & ".pfx")
