@@ -16,11 +16,28 @@ Public Class ComStandInTests
     End Sub
 
     <Fact>
-    Public Sub SignHashBA_WithPIN_GoesThroughCapicomAndVerifies()
+    Public Sub SignHashBA_WithPIN_GoesThroughCapicomAndVerifies_WithAUserOrAMachineKey()
         o.PIN = "1234"
-        Dim sig() As Byte = o.SignHashBA(TestCerts.Signer.SerialNumber, "", Hash256)
-        Assert.True(CType(TestCerts.Signer.PublicKey.Key, RSA).VerifyHash(Hash256, sig, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1))
-        Assert.Equal(BitConverter.ToString(TestCerts.Signer.RawData).Replace("-", ""), o.LastCertHEX)
+        For Each cert As X509Certificate2 In {TestCerts.Signer, TestCerts.Machine}
+            Dim sig() As Byte = o.SignHashBA(cert.SerialNumber, "", Hash256)
+            Assert.True(CType(cert.PublicKey.Key, RSA).VerifyHash(Hash256, sig, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1))
+            Assert.Equal(BitConverter.ToString(cert.RawData).Replace("-", ""), o.LastCertHEX)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub GetPrivateKey_WithPIN_ReportsTheCertificateThatOnlyTheNetLookupFinds()
+        TestCerts.Run("openssl", "req -x509 -newkey rsa:2048 -nodes -subj ""/CN=Selravio Test Keyless"" -keyout keyless.key -out keyless.pem")
+        Dim keyless As New X509Certificate2(Path.Combine(TestCerts.Folder, "keyless.pem"))
+        Dim st As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+        st.Open(OpenFlags.ReadWrite)
+        st.Add(keyless)
+        st.Close()
+        o.PIN = "1234"
+        Dim cert As X509Certificate = Nothing
+        Dim key As RSACryptoServiceProvider = Nothing
+        Assert.True(o.GetPrivateKey(keyless.SerialNumber, "", cert, key))
+        Assert.Equal(keyless.RawData, cert.GetRawCertData())
     End Sub
 
     <Fact>

@@ -85,12 +85,14 @@ Public Class SelravioCrypto
         ' Add the MiscStatus value
         Dim subKey As RegistryKey = regKey.CreateSubKey("MiscStatus")
         subKey.SetValue("", "131201")
+        subKey.Close()
 
         ' Add the TypeLib key
         subKey = regKey.CreateSubKey("TypeLib")
         ' The TypeLib default value is set to the assembly's type library GUID in brace form,
         ' which ties the CLSID entry to the registered type library.
         subKey.SetValue("", Marshal.GetTypeLibGuidForAssembly(t.Assembly).ToString("B"))
+        subKey.Close()
 
         ' Add the Version key
         subKey = regKey.CreateSubKey("Version")
@@ -104,6 +106,8 @@ Public Class SelravioCrypto
         End If
 
         subKey.SetValue("", versionString)
+        subKey.Close()
+        regKey.Close()
 
         Err.Clear()
 
@@ -525,7 +529,7 @@ Public Class SelravioCrypto
                                 PublicKey = Nothing
                             Catch ex2 As Exception
                                 ' The two messages are logged only when the retry fails as well.
-                                e2 = ex.Message
+                                e2 = ex2.Message
                                 PlainHelper.Logge("Verify Error 1: " & e1, False, "")
                                 PlainHelper.Logge("Verify Error 2: " & e2, False, "")
                             End Try
@@ -630,7 +634,7 @@ Public Class SelravioCrypto
                                 PrivateKey.Clear()
                                 PrivateKey = Nothing
                             Catch ex2 As Exception
-                                e2 = ex.Message
+                                e2 = ex2.Message
                                 PlainHelper.Logge("Signature Error 1: " & e1, False, "")
                                 PlainHelper.Logge("Signature Error 2: " & e2, False, "")
                             End Try
@@ -1004,7 +1008,7 @@ Public Class SelravioCrypto
             End If
 
             ' With no CAPICOM match, the .NET lookup is tried once more, now with whatever
-            ' FingerPrint and SerialNumber hold.
+            ' FingerPrint and SerialNumber hold, and its result is returned.
             If foundcert = False Then
                 retbool = GetPrivateKeyNET(SerialNumber, FingerPrint, X509Cert, PrivateKey)
             End If
@@ -1126,7 +1130,7 @@ Public Class SelravioCrypto
                             ' dialog.
                             If _PIN <> "" Then
                                 PrivKey.KeyPassword = _sPIN
-                                PrivKey.Flags = CspProviderFlags.NoPrompt
+                                PrivKey.Flags = PrivKey.Flags Or CspProviderFlags.NoPrompt
                             End If
                             PlainHelper.Logge("Flags: " & PrivKey.Flags, False, "")
                             Err.Clear()
@@ -1140,8 +1144,8 @@ Public Class SelravioCrypto
                             ' more. For example, KeySpec 2 tries 2, then 1, then 2 again before
                             ' the pass counts as failed.
                             If Err.Number <> 0 Then
-                                Err.Clear()
                                 PlainHelper.Logge("Problems with Keynumber " & KeyNumber & " Error: " & Err.Number & " : " & Err.Description, False, "")
+                                Err.Clear()
                                 If KeyNumber = 1 Then
                                     KeyNumber = 2
                                 Else
@@ -1200,6 +1204,7 @@ Public Class SelravioCrypto
             objCertificate = Nothing
             mycert = Nothing
             objCertificates = Nothing
+            If retbool Then GetPrivateKey = True
         End If
         Err.Clear()
     End Function
@@ -2101,9 +2106,8 @@ Public Class SelravioCrypto
                             If foundserialname <> "" Then
                                 If Err.Number = 0 Then
                                     ' The scan compares the certificate's lowercased, trimmed,
-                                    ' space-free serial with the lowercased, trimmed input. A
-                                    ' match replaces tmpCertificates with a one-element
-                                    ' collection.
+                                    ' space-free serial with the lowercased, trimmed input. After
+                                    ' the scan tmpCertificates holds the match, or nothing.
                                     If LCase(Trim(foundserialname)) = LCase(Trim(CertificateSerialNumber)) Then
                                         tmpCertificatesExt.Add(UniCert)
                                         tmpCertificates = tmpCertificatesExt
@@ -2113,6 +2117,7 @@ Public Class SelravioCrypto
                             End If
                         End If
                     Next
+                    tmpCertificates = tmpCertificatesExt
                 End If
             End If
 
