@@ -142,6 +142,7 @@ Public Class BelneVoTests
         Next
         Directory.CreateDirectory(Folder)
         For Each f As String In Directory.GetFiles(inbox)
+            If f.EndsWith(".props") Then File.WriteAllText(f, RegularExpressions.Regex.Replace(File.ReadAllText(f), "Received=.*", "Received=2026-12-18T10:00:00"))
             File.Move(f, Path.Combine(Folder, Path.GetFileName(f)))
         Next
     End Sub
@@ -149,8 +150,8 @@ Public Class BelneVoTests
     <Fact>
     Public Sub DownloadFolderEmails_SavesTheMailsOfTheFolderAndItsSubfolders_AndDeletesThem()
         Dim archive As String = Path.Combine(Root, Server, "alice@selravio.test", "Move2Archive")
-        Deliver(archive, "Top1", "Top2", "Top3")
-        Deliver(Path.Combine(archive, "Projects"), "Sub1", "Sub2")
+        Deliver(archive, "Top", "Top", "Top")
+        Deliver(Path.Combine(archive, "Projects"), "Sub", "Sub")
         Dim dump As String = Directory.CreateDirectory(Path.Combine(Root, "dump")).FullName
         Dim ok As Boolean = o.DownloadFolderEmails(Server, "alice", "SELRAVIO", "pw1", "alice@selravio.test", "", "", dump, "Move2Archive", 10, 10485760, True)
         Assert.True(ok, o.DebugStr)

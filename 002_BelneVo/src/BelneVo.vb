@@ -375,6 +375,7 @@ Imports System.Net
         Dim FilesArray() As String = {}
         Dim em1 As EmailMessage = Nothing
         Dim tmpCDOEx As String = ""
+        Dim extKey As RegistryKey = Nothing
         Dim fext As String = ""
         Dim fdir As String = ""
         Dim TmpMaxItems As Integer = 0
@@ -573,7 +574,11 @@ Imports System.Net
                                         If InStr(FileName, ".") > 0 Then
                                             fext = LCase(Trim(Split(FilesArray(i), ".")(UBound(Split(FilesArray(i), ".")))))
 
-                                            If Trim(fext) <> "" Then tmpCDOEx = Registry.ClassesRoot.OpenSubKey("." & fext, False).GetValue("")
+                                            If Trim(fext) <> "" Then
+                                                extKey = Registry.ClassesRoot.OpenSubKey("." & fext, False)
+                                                tmpCDOEx = extKey.GetValue("")
+                                                extKey.Close()
+                                            End If
 
                                         End If
                                         Err.Clear()
@@ -627,8 +632,6 @@ Imports System.Net
                                         Else
                                             em1.IsRead = True
                                         End If
-
-                                        Err.Clear()
 
                                         If fdir <> "" Then
                                             If Err.Number = 0 Then
@@ -964,7 +967,7 @@ Imports System.Net
                                 ReDim baEmlContent(-1)
                                 ReDim baCDOTEXT(-1)
                                 ReceivedDatestring = ""
-                                ReceivedDatestring = Right(PlainHelper.GenerateMD5_HEX(PlainHelper.Get_Date_SecondsSTR(Now) & PlainHelper.Get_Minutes(Now) & item1.Subject & PlainHelper.Get_Date_SecondsSTR(item1.DateTimeReceived)), 16)
+                                ReceivedDatestring = Right(PlainHelper.GenerateMD5_HEX(PlainHelper.Get_Date_SecondsSTR(Now) & PlainHelper.Get_Minutes(Now) & item1.Subject & NewItemId & PlainHelper.Get_Date_SecondsSTR(item1.DateTimeReceived)), 16)
 
 
                                 ReceivedDatestring = UCase(Left(PlainHelper.GenerateMD5_HEX(ReceivedDatestring & PlainHelper.Get_Date_SecondsSTR(Now) & PlainHelper.Get_Minutes(Now) & item1.Subject & ReceivedDatestring), 8))

@@ -124,7 +124,7 @@ Friend Class FastMailer
                     Else
                         objEWS = New EWS(URL)
                     End If
-                    UploadFile = objEWS.UploadFile(FilePath, WellKnownFolderName.Inbox, AsAttachment)
+                    UploadFile = objEWS.UploadFile(FilePath, folder, AsAttachment)
                 End If
             End If
         End If

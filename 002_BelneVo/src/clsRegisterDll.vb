@@ -57,7 +57,9 @@ Public Class clsRegisterDll
             If Right$(regasmPath, 1) <> "\" Then
                 regasmPath = regasmPath & "\"
             End If
-            Registry.LocalMachine.OpenSubKey("Software\Selravio", True).SetValue("RegASMPath", regasmPath)
+            Dim key As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Selravio", True)
+            key.SetValue("RegASMPath", regasmPath)
+            key.Close()
         End If
         Err.Clear()
     End Sub
