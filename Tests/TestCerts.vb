@@ -36,13 +36,13 @@ Public Module TestCerts
     ''' certificate is removed and made anew, with a new key, by running the openssl commands again.
     ''' </summary>
     Private Function Make(ByVal Name As String, ByVal Location As StoreLocation, ByVal ParamArray OpensslArgs() As String) As X509Certificate2
+        Dim Flag As String = If(Location = StoreLocation.LocalMachine, "-c -m", "-c")
         For i As Integer = 1 To 20
             For Each Args As String In OpensslArgs
                 Run("openssl", Args)
             Next
             Run("openssl", "pkcs12 -export -in " & Name & ".pem -inkey " & Name & ".key -out " & Name & ".pfx -passout pass:pw -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
             Run("openssl", "x509 -in " & Name & ".pem -outform DER -out " & Name & ".cer")
-            Dim Flag As String = If(Location = StoreLocation.LocalMachine, "-c -m", "-c")
             Run("certmgr", "-importKey " & Flag & " -p pw My " & Name & ".pfx")
             Run("certmgr", "-add " & Flag & " My " & Name & ".cer")
             Dim made As New X509Certificate2(Path.Combine(Folder, Name & ".cer"))

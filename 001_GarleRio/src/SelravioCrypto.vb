@@ -2110,7 +2110,6 @@ Public Class SelravioCrypto
                                     ' the scan tmpCertificates holds the match, or nothing.
                                     If LCase(Trim(foundserialname)) = LCase(Trim(CertificateSerialNumber)) Then
                                         tmpCertificatesExt.Add(UniCert)
-                                        tmpCertificates = tmpCertificatesExt
                                         Exit For
                                     End If
                                 End If
