@@ -169,25 +169,24 @@ Public Module PlainHelper
     End Function
 
     ''' <summary>
-    ''' Reads the value named by a path such as "HKLM\Software\Selravio\SMTP\Name" (the hive, the
-    ''' key, the value's name) from the 64-bit or the 32-bit view; "" when it is missing.
+    ''' The value named by a path such as "HKLM\Software\Selravio\SMTP\Name" (the hive, the key, the
+    ''' value's name) in the 64-bit or the 32-bit view; "" when it is missing. With CreateKey a missing
+    ''' key is made first.
     ''' </summary>
-    Public Function get_RegistryRW_STR(ByVal ValuePath As String, Optional ByVal Use64Bit As Boolean = True, Optional ByVal CreateKey As Boolean = False) As String
-        On Error Resume Next
-        Dim ret As String = ""
-        ret = CStr(RegistryKeyOf(ValuePath, Use64Bit, CreateKey).GetValue(Mid(ValuePath, InStrRev(ValuePath, "\") + 1), ""))
-        Err.Clear()
-        Return ret
-    End Function
-
-    ''' <summary>
-    ''' Writes the value named by the path; with CreateKey a missing key is made first.
-    ''' </summary>
-    Public Sub set_RegistryRW_STR(ByVal ValuePath As String, ByVal Use64Bit As Boolean, ByVal CreateKey As Boolean, ByVal Value As String)
-        On Error Resume Next
-        RegistryKeyOf(ValuePath, Use64Bit, CreateKey, True).SetValue(Mid(ValuePath, InStrRev(ValuePath, "\") + 1), Value)
-        Err.Clear()
-    End Sub
+    Public Property RegistryRW_STR(ByVal ValuePath As String, ByVal Use64Bit As Boolean, ByVal CreateKey As Boolean) As String
+        Get
+            On Error Resume Next
+            Dim ret As String = ""
+            ret = CStr(RegistryKeyOf(ValuePath, Use64Bit, CreateKey).GetValue(Mid(ValuePath, InStrRev(ValuePath, "\") + 1), ""))
+            Err.Clear()
+            Return ret
+        End Get
+        Set(ByVal Value As String)
+            On Error Resume Next
+            RegistryKeyOf(ValuePath, Use64Bit, CreateKey, True).SetValue(Mid(ValuePath, InStrRev(ValuePath, "\") + 1), Value)
+            Err.Clear()
+        End Set
+    End Property
 
     Private Function RegistryKeyOf(ByVal ValuePath As String, ByVal Use64Bit As Boolean, ByVal CreateKey As Boolean, Optional ByVal Writable As Boolean = False) As RegistryKey
         Dim Parts() As String = Split(ValuePath, "\")

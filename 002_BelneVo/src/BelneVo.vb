@@ -516,28 +516,28 @@ Imports System.Net
                             If MaxItems < 2 Then MaxItems = 10
 
                             Err.Clear()
-                            TmpMaxItems = PlainHelper.get_RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeUploadItems", True, False)
+                            TmpMaxItems = PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeUploadItems", True, False)
                             If Err.Number <> 0 Or TmpMaxItems < 2 Then
                                 Err.Clear()
-                                TmpMaxItems = PlainHelper.get_RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeUploadItems", False, False)
+                                TmpMaxItems = PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeUploadItems", False, False)
                             End If
 
                             If Err.Number <> 0 Or TmpMaxItems < 2 Then
                                 Err.Clear()
-                                PlainHelper.set_RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeUploadItems", True, True, MaxItems)
+                                PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeUploadItems", True, True) = MaxItems
                             End If
                             Err.Clear()
 
 
-                            TmpMaxBytes = PlainHelper.get_RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeUploadBytes", True, False)
+                            TmpMaxBytes = PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeUploadBytes", True, False)
                             If Err.Number <> 0 Or TmpMaxBytes < 1024000 Then
                                 Err.Clear()
-                                TmpMaxBytes = PlainHelper.get_RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeUploadBytes", False, False)
+                                TmpMaxBytes = PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeUploadBytes", False, False)
                             End If
 
                             If Err.Number <> 0 Or TmpMaxBytes < 1024000 Then
                                 Err.Clear()
-                                PlainHelper.set_RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeUploadBytes", True, True, MaxBytes)
+                                PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeUploadBytes", True, True) = MaxBytes
                             End If
                             If TmpMaxItems > MaxItems Then MaxItems = TmpMaxItems
                             If TmpMaxBytes > MaxBytes Then MaxBytes = TmpMaxBytes
@@ -731,22 +731,22 @@ Imports System.Net
         If tmpMaxItems = 0 Then
             Err.Clear()
 
-            tmpMaxItems = PlainHelper.get_RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeDownloadItems", True, False)
+            tmpMaxItems = PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeDownloadItems", True, False)
             If Err.Number <> 0 Or tmpMaxItems < 1 Then
                 tmpMaxItems = MaxItems
                 If tmpMaxItems < 1 Then tmpMaxItems = 10
-                PlainHelper.set_RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeDownloadItems", True, True, tmpMaxItems)
+                PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeDownloadItems", True, True) = tmpMaxItems
             End If
 
         End If
 
         If tmpMaxBytes = 0 Then
             Err.Clear()
-            tmpMaxBytes = PlainHelper.get_RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeDownloadBytes", True, False)
+            tmpMaxBytes = PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeDownloadBytes", True, False)
             If Err.Number <> 0 Or tmpMaxBytes < 1 Then
                 tmpMaxBytes = MaxBytes
                 If tmpMaxBytes < 1024000 Then tmpMaxBytes = 1024000
-                PlainHelper.set_RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeDownloadBytes", True, True, tmpMaxBytes)
+                PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SMTP\MaxExchangeDownloadBytes", True, True) = tmpMaxBytes
             End If
 
         End If
@@ -754,10 +754,10 @@ Imports System.Net
         If tmpMaxBytes > MaxBytes Then MaxBytes = tmpMaxBytes
         If tmpMaxItems > MaxItems Then MaxItems = tmpMaxItems
         If Trim(DumpFolder) = "" Then
-            DumpFolder = PlainHelper.get_RegistryRW_STR("HKLM\Software\Selravio\SMTP\ExchangeDownloadFolder", True, False)
+            DumpFolder = PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SMTP\ExchangeDownloadFolder", True, False)
         End If
         If Trim(DumpFolder) = "" Then
-            DumpFolder = PlainHelper.get_RegistryRW_STR("HKLM\Software\Selravio\SMTP\ExchangeDownloadFolder", False, False)
+            DumpFolder = PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SMTP\ExchangeDownloadFolder", False, False)
         End If
         If Trim(DumpFolder) = "" Then
             DumpFolder = PlainHelper.GetInstallPath()
@@ -771,7 +771,7 @@ Imports System.Net
                     DumpFolder = DumpFolder & "ExchangeDownloadFolder\"
                     If Not (Directory.Exists(DumpFolder)) Then Directory.CreateDirectory(DumpFolder)
                     If Directory.Exists(DumpFolder) Then
-                        PlainHelper.set_RegistryRW_STR("HKLM\Software\Selravio\SMTP\ExchangeDownloadFolder", False, False, DumpFolder)
+                        PlainHelper.RegistryRW_STR("HKLM\Software\Selravio\SMTP\ExchangeDownloadFolder", False, False) = DumpFolder
                     Else
                         DumpFolder = ""
                     End If
