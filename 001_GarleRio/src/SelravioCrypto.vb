@@ -54,11 +54,10 @@ Public Class SelravioCrypto
     Private Const CAPICOM_KEY_SPEC_KEYEXCHANGE = 1
     Private Const CAPICOM_KEY_SPEC_SIGNATURE = 2
     ''' <summary>
-    ''' This is an instance field rather than a Const. Its value is passed to the CAPICOM
-    ''' certificate Export in GetPrivateKey, and the text that comes back is then decoded with
-    ''' Convert.FromBase64String.
+    ''' Passed to the CAPICOM certificate Export in GetPrivateKey, and the text that comes back is
+    ''' then decoded with Convert.FromBase64String.
     ''' </summary>
-    Private CAPICOM_ENCODE_BASE64 = 0
+    Private Const CAPICOM_ENCODE_BASE64 As Integer = 0
     Private rsaPubParams As RSAParameters
     Private rsaPrivateParams As RSAParameters
 #End Region
@@ -73,7 +72,7 @@ Public Class SelravioCrypto
         On Error Resume Next
 
         ' Get the key for this CLSID
-        Dim strKey As String = "CLSID\\" _
+        Dim strKey As String = "CLSID\" _
                                & t.GUID.ToString("B")
         ' The key is opened with write access because the Control, MiscStatus, TypeLib and Version
         ' subkeys are created beneath it.
@@ -120,7 +119,7 @@ Public Class SelravioCrypto
         ' missing key raises an error that is simply cleared.
         On Error Resume Next
 
-        Dim strKey As String = "CLSID\\" & t.GUID.ToString("B")
+        Dim strKey As String = "CLSID\" & t.GUID.ToString("B")
         Registry.ClassesRoot.DeleteSubKeyTree(strKey)
 
         Err.Clear()
@@ -296,12 +295,12 @@ Public Class SelravioCrypto
                         ' The issuer and subject filters are ORed: a match on either one sets
                         ' foundit. Both comparisons trim and ignore case, so IssuerString "Test
                         ' CA" matches an issuer simple name of "test ca".
-                        If Trim(IssuerString) <> "" And Trim(tmpIssuer <> "") Then
+                        If Trim(IssuerString) <> "" And Trim(tmpIssuer) <> "" Then
                             If LCase(Trim(IssuerString)) = LCase(Trim(tmpIssuer)) Then
                                 foundit = True
                             End If
                         End If
-                        If Trim(tmpName) <> "" And Trim(CertNameString <> "") Then
+                        If Trim(tmpName) <> "" And Trim(CertNameString) <> "" Then
                             If LCase(Trim(tmpName)) = LCase(Trim(CertNameString)) Then
                                 foundit = True
                             End If
@@ -470,7 +469,6 @@ Public Class SelravioCrypto
             Dim PublicKey As RSACryptoServiceProvider = Nothing
             Dim HashOID As String = ""
             Dim hlen As Integer = 0
-            Dim dummy(-1) As Byte
 
             ' Defaulting happens in two steps: the first time-valid certificate with a key, and
             ' failing that any certificate with a key.
@@ -748,7 +746,6 @@ Public Class SelravioCrypto
         On Error Resume Next
 
         Dim c As X509Certificate2 = Nothing
-        Dim TmpPubKey As CspParameters = Nothing
         Dim findup As Boolean = False
 
 
@@ -782,7 +779,6 @@ Public Class SelravioCrypto
     Public Function GetPrivateKeyNET(ByVal SerialNumber As String, ByVal FingerPrint As String, ByRef X509Cert As X509Certificate, ByRef PrivateKey As RSACryptoServiceProvider) As Boolean Implements iSelravioCrytpto.GetPrivateKeyNET
         On Error Resume Next
         Dim c As X509Certificate2 = Nothing
-        Dim TmpPrivKey As CspParameters = Nothing
         Dim findup As Boolean = False
 
 
@@ -1106,16 +1102,16 @@ Public Class SelravioCrypto
                                 ' CAPICOM key spec 1 (key exchange) becomes key number 1, and 2
                                 ' (signature) becomes key number 2. Any other value defaults to 1.
                                 Case CAPICOM_KEY_SPEC_KEYEXCHANGE
-                                    PrivKey.KeyNumber = Fix(1)
-                                    KeyNumber = Fix(1)
+                                    PrivKey.KeyNumber = 1
+                                    KeyNumber = 1
 
                                 Case CAPICOM_KEY_SPEC_SIGNATURE
-                                    PrivKey.KeyNumber = Fix(2)
-                                    KeyNumber = Fix(2)
+                                    PrivKey.KeyNumber = 2
+                                    KeyNumber = 2
 
                                 Case Else
-                                    PrivKey.KeyNumber = Fix(1)
-                                    KeyNumber = Fix(1)
+                                    PrivKey.KeyNumber = 1
+                                    KeyNumber = 1
 
                             End Select
 
@@ -1227,14 +1223,14 @@ Public Class SelravioCrypto
                 End If
             End If
             Dim altProv As String = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Cryptography\Defaults\Provider\Microsoft Enhanced RSA and AES Cryptographic Provider", False).GetValue("Image Path")
-            Dim AESProviderExistsCheckBox As Boolean = False
+            Dim AESProviderExists As Boolean = False
             RSAAESexistsCache = "false"
             If altProv <> "" Then
                 RSAAESexistsCache = "true"
-                AESProviderExistsCheckBox = True
+                AESProviderExists = True
             End If
             Err.Clear()
-            Return AESProviderExistsCheckBox
+            Return AESProviderExists
         End Get
     End Property
     ''' <summary>
@@ -1382,10 +1378,8 @@ Public Class SelravioCrypto
             If UniCodeData.Length > 0 Then
                 Dim ContentInfo As New System.Security.Cryptography.Pkcs.ContentInfo(UniCodeData)
                 Dim MySignedCms As System.Security.Cryptography.Pkcs.SignedCms = Nothing
-                Dim MyCerts As X509Certificate2Collection = Nothing
                 Dim MySigner As CmsSigner = Nothing
                 Dim retbyte() As Byte = {}
-                Dim HashAlg As Oid = New Oid("1.2.840.113549.1.7.1")
                 Dim ContainerName As String = ""
                 Dim vistafix As Boolean = False
 
@@ -1453,7 +1447,6 @@ Public Class SelravioCrypto
                         ' empty.
                         If Replace(certCert.SerialNumber, " ", "").Length > 0 And Err.Number = 0 Then
                             If LCase(Replace(CertificateSerialNumber, " ", "")) = LCase(Replace(certCert.SerialNumber, " ", "")) Then
-                                MyCerts = New X509Certificate2Collection(certCert)
                                 MySigner = New CmsSigner(certCert)
                                 Dim currHash As System.Security.Cryptography.Oid
 
@@ -1596,10 +1589,8 @@ Public Class SelravioCrypto
             On Error Resume Next
             Dim AppSignedCms As SignedCms = New SignedCms()
             Dim MySigningCert As X509Certificate2 = Nothing
-            Dim MyCerts As X509Certificate2Collection = Nothing
             Dim MySigner As CmsSigner = Nothing
             Dim retbyte() As Byte = {}
-            Dim HashAlg As Oid = New Oid("1.3.6.1.4.1.311.3.2.1")
 
             Dim returnByte() As Byte = retbyte
 
@@ -1613,7 +1604,6 @@ Public Class SelravioCrypto
                         ' block. The Err.Number test then stops the signing.
                         If Replace(MySigningCert.SerialNumber, " ", "").Length > 0 Then
                             If Err.Number = 0 Then
-                                MyCerts = New X509Certificate2Collection(MySigningCert)
                                 MySigner = New CmsSigner(MySigningCert)
                                 Dim currHash As System.Security.Cryptography.Oid
                                 Select Case HashType
@@ -1749,8 +1739,8 @@ Public Class SelravioCrypto
             Dim AppSignedCms As SignedCms = Nothing
             Dim returnByte() As Byte = {}
 
-            Dim vorn As Integer = 0
-            Dim loopcount As Integer = 0
+            Dim contentLength As Integer = 0
+            Dim contentStart As Integer = 0
             Dim pointer As Integer = 0
             ' HashName and AuthenticodeHashAlgo only matter when the caller leaves HashType at 1.
             Dim Hashname As String = PlainHelper.RegistryValueHKLM_and_HKCU("Software\Selravio\CSP", "HashName", False)
@@ -1775,14 +1765,14 @@ Public Class SelravioCrypto
                 If AuthenticodeRequest(i) = &H6 Then
                     If AuthenticodeRequest(i + 1) = &H9 Then
                         If AuthenticodeRequest(i + 2) = &H2A Then
-                            If AuthenticodeRequest(i + 3) = CByte(Val("&H86")) Then
-                                If AuthenticodeRequest(i + 4) = CByte(Val("&H48")) Then
-                                    If AuthenticodeRequest(i + 5) = CByte(Val("&H86")) Then
-                                        If AuthenticodeRequest(i + 6) = CByte(Val("&HF7")) Then
-                                            If AuthenticodeRequest(i + 7) = CByte(Val("&H0D")) Then
-                                                If AuthenticodeRequest(i + 8) = CByte(Val("&H01")) Then
-                                                    If AuthenticodeRequest(i + 9) = CByte(Val("&H07")) Then
-                                                        If AuthenticodeRequest(i + 10) = CByte(Val("&H01")) Then
+                            If AuthenticodeRequest(i + 3) = &H86 Then
+                                If AuthenticodeRequest(i + 4) = &H48 Then
+                                    If AuthenticodeRequest(i + 5) = &H86 Then
+                                        If AuthenticodeRequest(i + 6) = &HF7 Then
+                                            If AuthenticodeRequest(i + 7) = &HD Then
+                                                If AuthenticodeRequest(i + 8) = &H1 Then
+                                                    If AuthenticodeRequest(i + 9) = &H7 Then
+                                                        If AuthenticodeRequest(i + 10) = &H1 Then
                                                             pointer = i + 12
                                                             Exit For
 
@@ -1802,30 +1792,30 @@ Public Class SelravioCrypto
             ' next byte does, and any other byte is the length itself. For example, 82 01 0F gives
             ' 271 bytes starting at pointer + 3, and 30 gives 48 bytes starting at pointer + 1.
             If pointer > 0 And pointer < AuthenticodeRequest.Length Then
-                loopcount = 0
-                vorn = 0
+                contentStart = 0
+                contentLength = 0
 
                 Select Case AuthenticodeRequest(pointer)
                     Case &H82
                         If pointer + 2 < AuthenticodeRequest.Length Then
-                            vorn = Val("&H" & Right("00" & Hex(AuthenticodeRequest(pointer + 1)), 2) & Right("00" & Hex(AuthenticodeRequest(pointer + 2)), 2))
-                            loopcount = pointer + 3
+                            contentLength = Val("&H" & Right("00" & Hex(AuthenticodeRequest(pointer + 1)), 2) & Right("00" & Hex(AuthenticodeRequest(pointer + 2)), 2))
+                            contentStart = pointer + 3
                         End If
                     Case &H81
                         If pointer + 1 < AuthenticodeRequest.Length Then
-                            vorn = Val("&H" & Right("00" & Hex(AuthenticodeRequest(pointer + 1)), 2))
-                            loopcount = pointer + 2
+                            contentLength = Val("&H" & Right("00" & Hex(AuthenticodeRequest(pointer + 1)), 2))
+                            contentStart = pointer + 2
                         End If
                     Case Else
-                        vorn = Val("&H" & Right("00" & Hex(AuthenticodeRequest(pointer)), 2))
-                        loopcount = pointer + 1
+                        contentLength = Val("&H" & Right("00" & Hex(AuthenticodeRequest(pointer)), 2))
+                        contentStart = pointer + 1
                 End Select
                 ' The element's content is copied into r only when the decoded length fits inside
                 ' the request. Otherwise r stays empty and the octet-string check below logs a
                 ' failure.
-                If vorn > 0 And loopcount > 0 And loopcount + vorn <= AuthenticodeRequest.Length Then
-                    ReDim r(vorn - 1)
-                    Buffer.BlockCopy(AuthenticodeRequest, loopcount, r, 0, r.Length)
+                If contentLength > 0 And contentStart > 0 And contentStart + contentLength <= AuthenticodeRequest.Length Then
+                    ReDim r(contentLength - 1)
+                    Buffer.BlockCopy(AuthenticodeRequest, contentStart, r, 0, r.Length)
                 Else
                     PlainHelper.LogFileName = "SelravioDotNetCrypto.log"
                     PlainHelper.Logge("request length invalid", False, "")
@@ -1837,30 +1827,30 @@ Public Class SelravioCrypto
             End If
 
             ' The content must begin with the octet-string tag 04, and it is decoded with the same
-            ' length rules. For example, 04 81 8C gives vorn 140 and loopcount 3, so res is r(3)
-            ' through r(142).
+            ' length rules. For example, 04 81 8C gives contentLength 140 and contentStart 3, so res
+            ' is r(3) through r(142).
             If r.Length > 1 AndAlso r(0) = &H4 Then
-                loopcount = 0
-                vorn = 0
+                contentStart = 0
+                contentLength = 0
 
                 Select Case r(1)
                     Case &H82
                         If r.Length > 3 Then
-                            vorn = Val("&H" & Right("00" & Hex(r(2)), 2) & Right("00" & Hex(r(3)), 2))
-                            loopcount = 4
+                            contentLength = Val("&H" & Right("00" & Hex(r(2)), 2) & Right("00" & Hex(r(3)), 2))
+                            contentStart = 4
                         End If
                     Case &H81
                         If r.Length > 2 Then
-                            vorn = Val("&H" & Right("00" & Hex(r(2)), 2))
-                            loopcount = 3
+                            contentLength = Val("&H" & Right("00" & Hex(r(2)), 2))
+                            contentStart = 3
                         End If
                     Case Else
-                        vorn = Val("&H" & Right("00" & Hex(r(1)), 2))
-                        loopcount = 2
+                        contentLength = Val("&H" & Right("00" & Hex(r(1)), 2))
+                        contentStart = 2
                 End Select
-                If vorn > 0 And loopcount > 0 And loopcount + vorn <= r.Length Then
-                    ReDim res(vorn - 1)
-                    Buffer.BlockCopy(r, loopcount, res, 0, res.Length)
+                If contentLength > 0 And contentStart > 0 And contentStart + contentLength <= r.Length Then
+                    ReDim res(contentLength - 1)
+                    Buffer.BlockCopy(r, contentStart, res, 0, res.Length)
                 Else
                     PlainHelper.LogFileName = "SelravioDotNetCrypto.log"
                     PlainHelper.Logge("request content length invalid", False, "")
@@ -2017,19 +2007,19 @@ Public Class SelravioCrypto
             If CertificateSerialNumber <> "" Then
                 Try
                     Dim Erg As X509Certificate2 = Nothing
-                    Erg = FindCert_old(CertificateSerialNumber, False)
+                    Erg = FindCertInStore(CertificateSerialNumber, False)
                     If Erg Is Nothing Then
-                        Erg = FindCert_old(CertificateSerialNumber, True)
+                        Erg = FindCertInStore(CertificateSerialNumber, True)
                     Else
                         If Trim(Erg.SerialNumber) = "" Then
-                            Erg = FindCert_old(CertificateSerialNumber, True)
+                            Erg = FindCertInStore(CertificateSerialNumber, True)
                         End If
                     End If
                     FindCert = Erg
                 Catch ex As Exception
                     PlainHelper.LogFileName = "SelravioDotNetCrypto.log"
                     PlainHelper.Logge("Problem: " & ex.Message, False, "")
-                    FindCert = FindCert_old(CertificateSerialNumber, True)
+                    FindCert = FindCertInStore(CertificateSerialNumber, True)
                 End Try
             Else
                 FindCert = Nothing
@@ -2044,10 +2034,10 @@ Public Class SelravioCrypto
     ''' FindBySerialNumber first (spaces removed), and scans every certificate itself when that
     ''' finds nothing.
     ''' </summary>
-    Private ReadOnly Property FindCert_old(ByVal CertificateSerialNumber As String, Optional ByVal UseLocalMachineStore As Boolean = False) As X509Certificate2
+    Private ReadOnly Property FindCertInStore(ByVal CertificateSerialNumber As String, Optional ByVal UseLocalMachineStore As Boolean = False) As X509Certificate2
         Get
             On Error Resume Next
-            Dim CertFound As Boolean = False
+            Dim NotFound As Boolean = False
             Dim foundserialname As String = ""
 
             PlainHelper.LogFileName = "SelravioDotNetCrypto.log"
@@ -2082,16 +2072,15 @@ Public Class SelravioCrypto
             End If
             Err.Clear()
             tmpCertificates = MyStore.Certificates.Find(X509FindType.FindBySerialNumber, Replace(CertificateSerialNumber, " ", ""), False)
-            ' CertFound is set True when the Find call returns nothing, and that is the case that
-            ' triggers the full scan below.
+            ' When the Find call returns nothing, the full scan below runs.
             If tmpCertificates Is Nothing Then
-                CertFound = True
+                NotFound = True
             Else
                 If tmpCertificates.Count < 1 Then
-                    CertFound = True
+                    NotFound = True
                 End If
             End If
-            If CertFound Then
+            If NotFound Then
                 tmpCertificates = MyStore.Certificates
                 If Not tmpCertificates Is Nothing Then
                     Dim tmpCertificatesExt As X509Certificate2Collection = New X509Certificate2Collection
