@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Exception
 Imports Microsoft.Exchange.WebServices.Data
 Imports Microsoft.Win32
 Imports System.Security.Cryptography.X509Certificates
@@ -186,8 +185,7 @@ Imports System.Net
     Public ReadOnly Property [FullUsernameWithDomain]() As String
         Get
             On Error Resume Next
-            Dim tmp As String = System.Security.Principal.WindowsIdentity.GetCurrent().Name.ToString()
-            FullUsernameWithDomain = tmp
+            FullUsernameWithDomain = System.Security.Principal.WindowsIdentity.GetCurrent().Name
 
         End Get
     End Property
@@ -218,7 +216,6 @@ Imports System.Net
     Public Function UploadFile2Inbox(ByVal FilePath As String, Optional ByVal URL As String = "", Optional ByVal SenderUsername As String = "", Optional ByVal SenderPass As String = "", Optional ByVal SenderDomain As String = "", Optional ByVal AsAttachment As Boolean = True) As Boolean Implements iBelneVo.UploadFile2Inbox
         On Error Resume Next
 
-        Dim tmpFolder As Microsoft.Exchange.WebServices.Data.WellKnownFolderName = WellKnownFolderName.Inbox
         UploadFile2Inbox = FastMailer.UploadFile(FilePath, WellKnownFolderName.Inbox, URL, SenderUsername, SenderPass, SenderDomain, AsAttachment)
         Err.Clear()
 
@@ -722,7 +719,6 @@ Imports System.Net
 
         Dim ReceivedDatestring As String = "0000000000000000"
         Dim SubFolderCount As Integer = 0
-        Dim FileNames() As String = {}
 
         Dim NewItemId As Integer = 0
 
@@ -925,7 +921,6 @@ Imports System.Net
 
                 For x = 0 To SubFolderCount
 
-                    ReDim FileNames(-1)
                     c = 0
 
 

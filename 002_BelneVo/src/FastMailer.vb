@@ -55,7 +55,7 @@ Friend Class FastMailer
 
     Public Sub New(ByVal URL As String, ByVal SenderUsername As String, ByVal SenderDomain As String, ByVal SenderPass As String, ByVal Recipient As String, ByVal Subject As String, ByVal Body As String, ByVal AttachmentPath As String)
         On Error Resume Next
-        Dim CurrentUser As String = WindowsIdentity.GetCurrent().Name.ToString()
+        Dim CurrentUser As String = WindowsIdentity.GetCurrent().Name
         If SenderPass <> "" And SenderUsername = "" Then
             FillUsernameDomain(SenderUsername, SenderDomain)
         End If
@@ -136,8 +136,7 @@ Friend Class FastMailer
     ''' </summary>
     Public Shared Function SendMail(ByVal URL As String, ByVal SenderUsername As String, ByVal SenderDomain As String, ByVal SenderPass As String, ByVal CDOText As String, Optional ByRef MError As String = "") As Boolean
         On Error Resume Next
-        Dim cdo As Object = Nothing
-        Dim CurrentUser As String = WindowsIdentity.GetCurrent().Name.ToString()
+        Dim CurrentUser As String = WindowsIdentity.GetCurrent().Name
         MError = ""
         If SenderPass <> "" And SenderUsername = "" Then
             FillUsernameDomain(SenderUsername, SenderDomain)
@@ -226,7 +225,7 @@ Friend Class FastMailer
     Public Shared Function SendMail(ByVal URL As String, ByVal SenderUsername As String, ByVal SenderDomain As String, ByVal SenderPass As String, ByVal Recipient As String, ByVal Subject As String, ByVal Body As String, Optional ByVal AttachmentPath As String = "") As Boolean
         On Error Resume Next
         Dim Sender As EWS = Nothing
-        Dim CurrentUser As String = WindowsIdentity.GetCurrent().Name.ToString()
+        Dim CurrentUser As String = WindowsIdentity.GetCurrent().Name
         If SenderPass <> "" And SenderUsername = "" Then
             FillUsernameDomain(SenderUsername, SenderDomain)
         End If
@@ -280,8 +279,7 @@ Friend Class FastMailer
     Public Shared ReadOnly Property FullUsernameWithDomain() As String
         Get
             On Error Resume Next
-            Dim CurrentUser As String = WindowsIdentity.GetCurrent().Name.ToString()
-            FullUsernameWithDomain = CurrentUser
+            FullUsernameWithDomain = WindowsIdentity.GetCurrent().Name
         End Get
     End Property
     Public Shared ReadOnly Property EMail As String
