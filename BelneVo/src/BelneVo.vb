@@ -943,7 +943,7 @@ Imports System.Net
                     Err.Clear()
                     If rfi Is Nothing Or Err.Number <> 0 Then
                         _debugStr = _debugStr & "Could not get exchange root folder" & vbCrLf
-                        GoTo Nextruling
+                        GoTo NextFolder
                     End If
 
                     Err.Clear()
@@ -1033,7 +1033,7 @@ Imports System.Net
                     Else
                         _debugStr = _debugStr & "Did not find any itmes" & vbCrLf 'Nothing to download...
                     End If
-Nextruling:
+NextFolder:
                     If MaxItems > 0 Then
                         If NewItemId = MaxItems Or NewItemId > MaxItems Then
                             Exit For

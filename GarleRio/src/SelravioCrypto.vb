@@ -1674,7 +1674,7 @@ Public Class SelravioCrypto
         Dim XmitCert = Nothing
         Dim CAPICOMEnvelopedData As Object = CreateObject("CAPICOM.EnvelopedData")
 
-        Dim IssPubKey = Nothing
+        Dim Recipients = Nothing
 
         If InputCollection.Count > 0 Then
 
@@ -1695,12 +1695,12 @@ Public Class SelravioCrypto
 
             Next
         End If
-        IssPubKey = CAPICOMEnvelopedData.Recipients
+        Recipients = CAPICOMEnvelopedData.Recipients
 
         bytecert = Nothing
         Err.Clear()
 
-        Return IssPubKey
+        Return Recipients
     End Function
 
     ''' <summary>
